@@ -1,17 +1,17 @@
 ' Runs the built PatchFE208.exe under Mono in a stand-in C: drive, as its user runs it.
 Public Class PatcherTests
     Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../"))
-    Shared ReadOnly Served As String = Path.Combine(Root, "stubs/DownloadServer/files/FE/patch 2.08/")
-    Const Fennotra = "C:\Program Files\Fennotra"
+    Shared ReadOnly Files As String = Path.Combine(Root, "stubs/DownloadServer/files")
+    Const Fennotra = "C:\Program Files\Fennotra", Port = "8608"
 
     Shared Sub New()
-        Dim server As New Threading.Thread(Sub() DownloadServer.Program.Main({Path.Combine(Root, "stubs/DownloadServer/files"), "8608"}))
+        Dim server As New Threading.Thread(Sub() DownloadServer.Program.Main({Files, Port}))
         server.IsBackground = True
         server.Start()
     End Sub
 
     ' Lays out the drive in a new folder, runs the patcher, closes its box; returns the folder and the box's text.
-    Shared Function Run(install As String, marker As Boolean, Optional port As String = "8608") As (Dir As String, Message As String)
+    Shared Function Run(install As String, marker As Boolean, Optional proxyPort As String = Port) As (Dir As String, Message As String)
         Dim dir = Directory.CreateTempSubdirectory().FullName
         If install IsNot Nothing Then
             Directory.CreateDirectory(Path.Combine(dir, Fennotra, install))
@@ -20,7 +20,7 @@ Public Class PatcherTests
         If marker Then File.WriteAllText(Path.Combine(dir, "C:\Windows\fim2ilah\fimanneetahdith.txt"), "")
         Dim start As New ProcessStartInfo("mono", {"--trace=M:System.Windows.Forms.MessageBox:Show", Path.Combine(Root, "src/bin/Debug/net48/PatchFE208.exe")})
         start.WorkingDirectory = dir
-        start.Environment("http_proxy") = "http://127.0.0.1:" & port
+        start.Environment("http_proxy") = "http://127.0.0.1:" & proxyPort
         start.RedirectStandardOutput = True
         Using patcher = Process.Start(start)
             Dim line = patcher.StandardOutput.ReadLine()
@@ -40,7 +40,7 @@ Public Class PatcherTests
     Sub InstallsTheBuildForItsFolder(install As String, build As String)
         Dim result = Run(install, True)
         Assert.Contains("successfully installed", result.Message)
-        Assert.Equal(File.ReadAllText(Served & build), File.ReadAllText(Path.Combine(result.Dir, Fennotra, install & "\FE2.exe")))
+        Assert.Equal(File.ReadAllText(Path.Combine(Files, "FE/patch 2.08", build)), File.ReadAllText(Path.Combine(result.Dir, Fennotra, install & "\FE2.exe")))
         Assert.False(File.Exists(Path.Combine(result.Dir, Fennotra, install & "\FE2mom.exe")))
     End Sub
 
