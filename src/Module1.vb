@@ -2,17 +2,17 @@ Imports System.IO
 Module Module1
 
     Sub Main()
-        Dim itemLists As String()
+        Dim folders As String()
         If Directory.Exists("C:\Program Files\Fennotra") Then
-            itemLists = Directory.GetDirectories("C:\Program Files\Fennotra")
+            folders = Directory.GetDirectories("C:\Program Files\Fennotra")
         Else
-            itemLists = New String() {}
+            folders = New String() {}
         End If
-        Dim str As String
+        Dim folder As String
         Dim FE2path As String
-        For Each str In itemLists
-            If str.Contains("Fahras Ijtihadat 2") Then
-                FE2path = str
+        For Each folder In folders
+            If folder.Contains("Fahras Ijtihadat 2") Then
+                FE2path = folder
                 Exit For
             End If
         Next
